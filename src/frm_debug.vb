@@ -92,6 +92,23 @@ Public Class frm_debug
 
 #Region "handlers"
     ''' <summary>
+    ''' Restores the saved position and size, and lists what btn_run can run: PartOpened and the
+    ''' types of this assembly.
+    ''' </summary>
+    Private Sub frm_main_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+        frm = Me
+        pa = Assembly.GetExecutingAssembly.GetName.ProcessorArchitecture
+        Location = My.Settings.remotepos
+        Size = My.Settings.remotesize
+        cmb_run.DisplayMember = "Key"
+        cmb_run.Items.Add(New KeyValuePair(Of String, MethodInfo)("PartOpened", Me.GetType.GetMethod("PartOpened", BindingFlags.NonPublic Or BindingFlags.Instance)))
+        For Each ty As Type In Assembly.GetExecutingAssembly.GetTypes
+            cmb_run.Items.Add(New KeyValuePair(Of String, Type)(ty.Name, ty))
+        Next
+        cmb_run.SelectedIndex = 0
+    End Sub
+
+    ''' <summary>
     ''' Restoring Normal first makes Location and Size the normal bounds, not the minimized or
     ''' maximized ones.
     ''' </summary>
@@ -201,7 +218,7 @@ Public Class frm_debug
     ''' The list is rebuilt on every click. Blank titles and "Work in Progress" windows are skipped,
     ''' and only the first process for each title is kept.
     ''' </summary>
-    Private Sub cmb_proc_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles cmb_proc.MouseClick
+    Private Sub cmb_proc_MouseClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmb_proc.Click
         Dim pssrr As Process() = Process.GetProcessesByName("ugraf")
         Dim listitems As New List(Of String)
         Dim allproc As New List(Of NamedProcess)

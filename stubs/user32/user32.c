@@ -1,6 +1,6 @@
 /* A replacement for the two functions of Windows' user32.dll that SetNXTitle calls, for X11.
    A handle is an X window; the title is that of its top-level window (the frame whose parent is
-   the root), which the window system shows. */
+   the root): its WM_NAME and the _NET_WM_NAME that the window system shows. */
 #include <string.h>
 #include <X11/Xlib.h>
 #include <X11/Xutil.h>
@@ -21,7 +21,10 @@ long SetWindowTextA(long hwnd, const char *text)
 {
     Display *d = XOpenDisplay(NULL);
     if (!d || !hwnd) { if (d) XCloseDisplay(d); return 0; }
-    XStoreName(d, toplevel(d, (Window)hwnd), text);
+    Window w = toplevel(d, (Window)hwnd);
+    XStoreName(d, w, text);
+    XChangeProperty(d, w, XInternAtom(d, "_NET_WM_NAME", False), XInternAtom(d, "UTF8_STRING", False),
+                    8, PropModeReplace, (const unsigned char *)text, strlen(text));
     XSync(d, False);
     XCloseDisplay(d);
     return 1;

@@ -519,12 +519,13 @@ Module SetHeader
 
         tmr.Interval = cfgvars("delay")
         If cfgvars("showtitle") > 0 Then
-            ' Assigning a new Timer to a WithEvents field unhooks SetHeaderLine from the previous
-            ' timer, so an update still pending from an earlier event is dropped and only the
-            ' newest one fires.
-            hdrtmr = New Windows.Forms.Timer()
-            hdrtmr.Interval = cfgvars("delay")
-            hdrtmr.Start()
+            ' An update still pending is kept: it is due with the next tick, and a new Timer in
+            ' the WithEvents field would unhook it on every tick, so that none ever fires.
+            If hdrtmr Is Nothing OrElse Not hdrtmr.Enabled Then
+                hdrtmr = New Windows.Forms.Timer()
+                hdrtmr.Interval = cfgvars("delay")
+                hdrtmr.Start()
+            End If
         Else
             ' With the title turned off, the plain version/application title is restored only when
             ' the config has just changed.

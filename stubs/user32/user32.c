@@ -37,9 +37,9 @@ long GetWindowTextA(long hwnd, char *buf, long cch)
     Display *d = XOpenDisplay(NULL);
     if (!d || !hwnd || cch < 1) { if (d) XCloseDisplay(d); return 0; }
     if (XFetchName(d, toplevel(d, (Window)hwnd), &name) && name) {
-        strncpy(buf, name, cch - 1);
-        buf[cch - 1] = 0;
-        len = strlen(buf);
+        len = strlen(name) < (size_t)cch ? (long)strlen(name) : cch - 1;
+        memcpy(buf, name, len);
+        buf[len] = 0;
         XFree(name);
     } else {
         buf[0] = 0;

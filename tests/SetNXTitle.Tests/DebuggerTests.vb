@@ -19,6 +19,17 @@ Public Class DebuggerTests
     End Sub
 
     <Fact>
+    Public Sub ClickOnTheProcessListFillsIt()
+        Using frm As New SetNXTitle.frm_debug()
+            frm.Show()
+            GetType(Windows.Forms.Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm.cmb_proc, {EventArgs.Empty})
+            Assert.Equal(SetNXTitle.frm_debug.NamedProcess.NoStr, frm.cmb_proc.SelectedItem.ToString)
+            Assert.StartsWith("Process NONE", frm.lst_log.Items(0).ToString)
+            frm.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RunWithoutSessionLogsIt()
         Using frm As New SetNXTitle.frm_debug()
             frm.Show()

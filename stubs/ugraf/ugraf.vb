@@ -51,7 +51,7 @@ Module ugraf
         window.Invoke(Sub() window.Close())
     End Sub
 
-    ''' <summary>open FILE, new FILE, save, saveas FILE, close, work FILE, app ID NAME, dialog, quit.</summary>
+    ''' <summary>open FILE, new FILE, save, saveas FILE, close, work FILE, app ID NAME, dialog.</summary>
     Private Sub Run(ByVal line As String)
         Dim parts As PartCollection = Session.GetSession.Parts
         Dim words() As String = line.Split(New Char() {" "c}, 2)
@@ -69,8 +69,9 @@ Module ugraf
                 Case "close"
                     parts.Close(parts.Work)
                 Case "work"
-                    If parts.Find(arg) Is Nothing Then Throw New NXException("Part is not open: " & arg)
-                    parts.SetWork(parts.Find(arg))
+                    Dim part As BasePart = parts.Find(arg)
+                    If part Is Nothing Then Throw New NXException("Part is not open: " & arg)
+                    parts.SetWork(part)
                 Case "app"
                     Dim app() As String = arg.Split(New Char() {" "c}, 2)
                     Session.GetSession.SetApplication(CInt(app(0)), app(app.Length - 1))

@@ -1,6 +1,8 @@
 ' A stand-in for NX's main program (ugraf.exe), the host that loads SetNXTitle: it shows NX's main
 ' window, loads the plug-in, calls its entries as NX does, and carries out its user's commands,
-' one a line from standard input.
+' one a line from standard input. Like NX, it serves its session to the debugger over remoting.
+Imports System.Runtime.Remoting
+Imports System.Runtime.Remoting.Channels
 Imports NXOpen
 
 Module ugraf
@@ -12,6 +14,7 @@ Module ugraf
         Dim sess As Session = Session.GetSession
         window = New Form With {.Text = "NX", .Size = New Drawing.Size(800, 600)}
         NXOpenUI.FormUtilities.SetDefaultParentWindowHandle(window.Handle)
+        Serve(sess)
         Console.WriteLine(sess.LogFile.FileName)
         ' The plug-in's own libraries are found beside it.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve,
@@ -30,6 +33,24 @@ Module ugraf
                                      reader.Start()
                                  End Sub
         Application.Run(window)
+    End Sub
+
+    ''' <summary>
+    ''' Publishes Session, UFSession and UI over HTTP on the first free port from the process id up
+    ''' to ten above it, where the debugger looks for them.
+    ''' </summary>
+    Private Sub Serve(ByVal sess As Session)
+        Dim port As Integer = Process.GetCurrentProcess.Id
+        For i As Integer = 0 To 10
+            Try
+                ChannelServices.RegisterChannel(New Http.HttpChannel(port + i), False)
+                Exit For
+            Catch ex As Net.Sockets.SocketException
+            End Try
+        Next
+        RemotingServices.Marshal(sess, "Session")
+        RemotingServices.Marshal(UF.UFSession.GetUFSession, "UFSession")
+        RemotingServices.Marshal(UI.GetUI, "UI")
     End Sub
 
     ''' <summary>Calls the plug-in's public entry of this name, as NX does.</summary>

@@ -39,4 +39,20 @@ Public Class DebuggerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ConnectsToNXAndDisconnects()
+        Using host As New NXHost(Nothing), frm As New SetNXTitle.frm_debug()
+            frm.Show()
+            Dim nx As New SetNXTitle.frm_debug.NamedProcess(Process.GetProcessById(host.Id)) With {.Title = "NX 12"}
+            frm.cmb_proc.Items.AddRange({nx, New SetNXTitle.frm_debug.NamedProcess(Nothing)})
+            frm.cmb_proc.SelectedIndex = 0
+            Assert.Contains("NX 12 is connected to Port " & host.Id, frm.lst_log.Items.Cast(Of String))
+            frm.cmb_proc.SelectedIndex = 1
+            Assert.Contains("Disconnecting NX 12", frm.lst_log.Items.Cast(Of String))
+            frm.btn_run.PerformClick()
+            Assert.Equal("No Session available", frm.lst_log.Items(frm.lst_log.Items.Count - 1))
+            frm.Close()
+        End Using
+    End Sub
+
 End Class

@@ -67,7 +67,7 @@ Namespace NXVersions
         ''' The version number in a folder or program name: "NX 12.0" gives 12.0, "NX1980" 1980,
         ''' "NX 12.0.2.9" 12.0; 0 where there is none.
         ''' </summary>
-        Public Function SingleFromName(ByVal name As String) As Single
+        Public Shared Function SingleFromName(ByVal name As String) As Single
             Dim m = Text.RegularExpressions.Regex.Match(name, "NX\s?(\d+(\.\d+)?)")
             If Not m.Success Then Return 0
             Return Single.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture)

@@ -267,6 +267,7 @@ Module SetHeader
             '-------------------------------------------------------
             If cfgvars("showtitle") > 0 Then
                 ' The first title is written after firstdelay ms, which is at least 1000.
+                If Not hdrtmr Is Nothing Then hdrtmr.Dispose()
                 hdrtmr = New Timer()
                 hdrtmr.Interval = cfgvars("firstdelay")
 
@@ -456,7 +457,7 @@ Module SetHeader
             If cfgvars.ContainsKey("forcetc") AndAlso cfgvars("forcetc") > 0 Then
                 IsTCSession = True
             Else
-                IsTCSession = False
+                ufs.Uf.IsUgmanagerActive(IsTCSession)
             End If
             If cfgvars.ContainsKey("applicationinterval") AndAlso cfgvars("applicationinterval") > 0 Then
                 If titletmr Is Nothing Then titletmr = New Timer()
@@ -497,6 +498,10 @@ Module SetHeader
         If Not tmr Is Nothing Then
             tmr.Stop()
             tmr.Dispose()
+        End If
+        If Not titletmr Is Nothing Then
+            titletmr.Stop()
+            titletmr.Dispose()
         End If
 
         ' usetimer is cleared so that Startup decides the mode from the freshly read
@@ -716,6 +721,7 @@ Module SetHeader
         ' Set Header Line at created, renamed or saved part
         '-------------------------------------------------------
         If cfgvars("showtitle") > 0 Then
+            If Not hdrtmr Is Nothing Then hdrtmr.Dispose()
             hdrtmr = New Timer()
             hdrtmr.Interval = cfgvars("delay")
 
@@ -748,6 +754,7 @@ Module SetHeader
         ' Set Header Line at changed or closed part
         '-------------------------------------------------------
         If cfgvars("showtitle") > 0 Then
+            If Not hdrtmr Is Nothing Then hdrtmr.Dispose()
             hdrtmr = New Timer()
             hdrtmr.Interval = cfgvars("delay")
 
@@ -776,6 +783,7 @@ Module SetHeader
             Dim checkagain As Boolean = CheckConfig()
 
             If cfgvars("showtitle") > 0 Then
+                If Not hdrtmr Is Nothing Then hdrtmr.Dispose()
                 hdrtmr = New Windows.Forms.Timer()
                 hdrtmr.Interval = cfgvars("delay")
                 hdrtmr.Start()
@@ -1854,8 +1862,8 @@ Module SetHeader
 
             ' Versions are scaled by 10 and the difference is truncated to an Integer, giving an
             ' ascending sort. Versions that differ by less than about 0.05 compare as equal.
-            v1 = nxverslib.SingleFromName(x.Key) * 10
-            v2 = nxverslib.SingleFromName(y.Key) * 10
+            v1 = NXVersions.VersLib.SingleFromName(x.Key) * 10
+            v2 = NXVersions.VersLib.SingleFromName(y.Key) * 10
 
             Return CInt(v1 - v2)
         End Function
@@ -1939,14 +1947,14 @@ Module SetHeader
         Console.WriteLine("Resolving " & args.Name)
         Select Case True
             Case args.Name.StartsWith("NXOpen,"), args.Name = "NXOpen"
-                Return System.Reflection.Assembly.LoadFile(ugrd & "managed\NXOpen.dll")
+                Return System.Reflection.Assembly.LoadFile(IO.Path.Combine(ugrd, "managed", "NXOpen.dll"))
             Case args.Name.StartsWith("NXOpen.Utilities")
                 ' Full path to dll found in NX 7.4
-                Return System.Reflection.Assembly.LoadFile(ugrd & "managed\NXOpen.Utilities.dll")
+                Return System.Reflection.Assembly.LoadFile(IO.Path.Combine(ugrd, "managed", "NXOpen.Utilities.dll"))
             Case args.Name.StartsWith("NXOpen.UF,")
-                Return System.Reflection.Assembly.LoadFile(ugrd & "managed\NXOpen.UF.dll")
+                Return System.Reflection.Assembly.LoadFile(IO.Path.Combine(ugrd, "managed", "NXOpen.UF.dll"))
             Case args.Name.StartsWith("NXOpenUI,")
-                Return System.Reflection.Assembly.LoadFile(ugrd & "managed\NXOpenUI.dll")
+                Return System.Reflection.Assembly.LoadFile(IO.Path.Combine(ugrd, "managed", "NXOpenUI.dll"))
             Case args.Name.StartsWith("NXVersions")
                 ' The two helper libraries are loaded from embedded resources, not from disk.
                 Return Reflection.Assembly.Load(My.Resources.NXVersions)

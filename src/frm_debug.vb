@@ -301,6 +301,8 @@ Public Class frm_debug
             log(procobj.ToString & " is connected to Port " & connectedProc.Port)
         Else
             log(procobj.ToString & " is NOT connected")
+            ' The proxies of a failed connection are dropped, so that run finds no session.
+            disconnect(procobj)
         End If
 
         cmb_proc.Update()
@@ -338,8 +340,13 @@ Public Class frm_debug
         ' closed once the check is done.
         Dim cx As TcpClient = New TcpClient()
 
-        cx.Connect(System.Net.Dns.GetHostName(), CInt(procobj.Port))
-        Dim c As TcpConnectionInformation = GetConnection(procobj.Port)
+        Dim c As TcpConnectionInformation = Nothing
+        Try
+            cx.Connect(System.Net.Dns.GetHostName(), CInt(procobj.Port))
+            c = GetConnection(procobj.Port)
+        Catch ex As SocketException
+            ' A refused connection leaves c Nothing, and is logged as failed below.
+        End Try
         cx.Close()
         If c Is Nothing Then
             log("Connection to " & procobj.Port & " failed")

@@ -49,6 +49,15 @@ Public Class DebuggerTests
             Assert.Contains("NX 12 is connected to Port " & host.Id, frm.lst_log.Items.Cast(Of String))
             frm.cmb_proc.SelectedIndex = 1
             Assert.Contains("Disconnecting NX 12", frm.lst_log.Items.Cast(Of String))
+
+            ' A port that listens on IPv6 loopback alone refuses the connection.
+            Dim refusing As New Net.Sockets.TcpListener(Net.IPAddress.IPv6Loopback, Process.GetCurrentProcess.Id)
+            refusing.Start()
+            frm.cmb_proc.Items.Add(New SetNXTitle.frm_debug.NamedProcess(Process.GetCurrentProcess) With {.Title = "NX 11"})
+            frm.cmb_proc.SelectedIndex = 2
+            refusing.Stop()
+            Assert.Equal("NX 11 is NOT connected", frm.lst_log.Items(frm.lst_log.Items.Count - 1))
+            frm.cmb_proc.SelectedIndex = 1
             frm.btn_run.PerformClick()
             Assert.Equal("No Session available", frm.lst_log.Items(frm.lst_log.Items.Count - 1))
             frm.Close()

@@ -87,6 +87,23 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub NXBINOfTheNewestInstallHoldsTheNXLibraries()
+        Dim programs As String = Path.Combine(Path.GetTempPath, Path.GetRandomFileName)
+        For Each nx As String In {"NX 12.0", "NX 11.0"}
+            Directory.CreateDirectory(Path.Combine(programs, "Siemens", nx, "NXBIN", "managed"))
+            File.WriteAllText(Path.Combine(programs, "Siemens", nx, "NXBIN", "ugraf.exe"), "")
+        Next
+        File.Copy(GetType(Session).Assembly.Location, Path.Combine(programs, "Siemens", "NX 12.0", "NXBIN", "managed", "NXOpen.dll"))
+        ' At the first Startup, NX's folder is looked up before the version library exists.
+        SetHeader.nxverslib = Nothing
+        Environment.SetEnvironmentVariable("ProgramFiles", programs)
+        SetHeader.ugrd = CallPrivate("GetRootDir")
+        Environment.SetEnvironmentVariable("ProgramFiles", Nothing)
+        Assert.Equal(Path.Combine(programs, "Siemens", "NX 12.0", "NXBIN"), SetHeader.ugrd)
+        Assert.NotNull(SetHeader.resolver(Nothing, New ResolveEventArgs("NXOpen, Version=12.0.2.9, Culture=neutral, PublicKeyToken=null")))
+    End Sub
+
+    <Fact>
     Public Sub PartVersionOfTheNewestSave()
         Dim versions As NXVersions.VersLib = SetHeader.nxverslib
         Dim never As BasePart = Session.GetSession.Parts.NewPart(NXHost.PartFile("shaft"))
@@ -94,9 +111,9 @@ Public Class RuleTests
         Assert.Equal(String.Join(Space(12), "Part has not been saved yet.", Footer), HeaderText(never, "showpartversion"))
         Dim part As BasePart = Session.GetSession.Parts.Open(NXHost.PartFile("gear", "2024-05-01 10:00:00;NX 1980.0", "2023-01-01 10:00:00;NX 12.0.2.9"))
         Assert.Equal(1980.0F, versions.GetPartVersion(part))
-        Assert.Equal(12.0F, versions.SingleFromName("NX 12.0.2.9"))
-        Assert.Equal(1980.0F, versions.SingleFromName("NX1980"))
-        Assert.Equal(0.0F, versions.SingleFromName("Program Files"))
+        Assert.Equal(12.0F, NXVersions.VersLib.SingleFromName("NX 12.0.2.9"))
+        Assert.Equal(1980.0F, NXVersions.VersLib.SingleFromName("NX1980"))
+        Assert.Equal(0.0F, NXVersions.VersLib.SingleFromName("Program Files"))
         Assert.Empty(versions.GetNXVersionFromFile("/nonexistent/ugraf.exe"))
     End Sub
 

@@ -594,7 +594,7 @@ Module SetHeader
         If pa <> Reflection.ProcessorArchitecture.X86 Then
 
             SetWindowText(nxwinhndl, headerline)
-            GetWindowText(nxwinhndl, newtitle, 255)
+            GetWindowText(nxwinhndl, newtitle, StringBufferLength)
         End If
         Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "At " & Now.ToString("HH:mm:ss") & ":" & Now.Millisecond.ToString & " New Title: " & newtitle, True)
 
@@ -640,7 +640,7 @@ Module SetHeader
         Dim newtitle2 As String = Space(StringBufferLength)
         If pa <> Reflection.ProcessorArchitecture.X86 Then
             SetWindowText(nxwinhndl, newtitle)
-            GetWindowText(nxwinhndl, newtitle2, 255)
+            GetWindowText(nxwinhndl, newtitle2, StringBufferLength)
         End If
     End Sub
     Private Sub UtilityFunctionTimerTick() Handles ufvtmr.Tick
@@ -922,10 +922,10 @@ Module SetHeader
                 hndl = allhandles(whm)
 
                 title = Space(StringBufferLength)
-                titl = GetWindowText(hndl, title, 255)
+                titl = GetWindowText(hndl, title, StringBufferLength)
                 If title.Length > 0 Then
                     classname = Space(StringBufferLength)
-                    titl = GetClassName(hndl, classname, 255)
+                    titl = GetClassName(hndl, classname, StringBufferLength)
                     ' The class name is cut to the length the call returned.
                     classname = classname.Substring(0, CInt(titl))
                     If classname.StartsWith("Afx:") Then
@@ -1205,7 +1205,7 @@ Module SetHeader
                     ' The short version is the text before the first ".", for example "12.0.2"
                     ' becomes "12". Text without a dot is used whole.
                     If nxvers(0).Contains(".") Then
-                        line &= nxvers(0).Substring(0, nxvers(0).IndexOf("."c)) + Space(12)
+                        line &= nxvers(0).Substring(0, nxvers(0).IndexOf("."c)) + Space(defpos)
                     Else
                         line &= nxvers(0) & Space(defpos)
                     End If

@@ -980,17 +980,6 @@ Module SetHeader
         Dim defpos As Integer
 
         Dim line As String
-        Dim n1 As Integer
-        Dim n2 As Integer
-        Dim n3 As Integer
-        Dim n5 As Integer
-        Dim n6 As Integer
-        Dim n7 As Integer
-        Dim n8 As Integer
-        Dim n9 As Integer
-        Dim n10 As Integer
-        Dim n11 As Integer
-        Dim n12 As Integer
         Dim nx1 As Integer
 
         Dim partnm As String
@@ -1030,17 +1019,6 @@ Module SetHeader
 
         ' Set default values first
         '-----------------------------------------------------------
-        ' n1   shownxversionshort
-        ' n2   showdate
-        ' n3   showapp
-        ' n5   shownxversionfull
-        ' n6   showpartfull
-        ' n7   showpartshort
-        ' n8   showpartversion
-        ' n9   showtime
-        ' n10  showfilesize
-        ' n11  showfilesizekb
-        ' n12  showprocid
 
         Try
             ' These fallback defaults omit firstdelay, which this method does not use.
@@ -1082,59 +1060,48 @@ Module SetHeader
             i = Array.IndexOf(parr, "shownxversionshort")
             ' The values are already Integers, so only the test for a value above 0 matters here.
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n1 = vall
                 valarr(i) = vall
             End If
             
             i = Array.IndexOf(parr, "shownxversionfull")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n5 = vall
                 valarr(i) = vall
             End If
 
             i = Array.IndexOf(parr, "showpartshort")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n7 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showpartfull")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n6 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showpartversion")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n8 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showdate")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n2 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showtime")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n9 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showfilesize")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n10 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showfilesizekb")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n11 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showapp")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n3 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showprocid")
             If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                n12 = vall
                 valarr(i) = vall
             End If
             i = Array.IndexOf(parr, "showitemtitle")

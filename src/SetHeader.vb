@@ -990,7 +990,6 @@ Module SetHeader
 
         Dim parr() As String
         Dim valarr() As Integer
-        Dim vall As Integer
 
 
         ' Detailed logging needs writelog set and a writelog value above 1.
@@ -1046,67 +1045,66 @@ Module SetHeader
         ' For all given variables 
         ReDim valarr(0 To vars.Values.Count - 1)
         ReDim parr(0 To vars.Values.Count - 1)
-        Dim keys(0 To vars.Values.Count - 1) As Integer
+        Dim varvalues(0 To vars.Values.Count - 1) As Integer
         Try
             ' Dictionary keys and values enumerate in the same order, so index i in parr (the
-            ' names) matches index i in keys (the integer values), despite the array names.
+            ' names) matches index i in varvalues.
             vars.Keys.CopyTo(parr, 0)
-            vars.Values.CopyTo(keys, 0)
+            vars.Values.CopyTo(varvalues, 0)
         Catch ex As Exception
             Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error copying keys and values." & vbTab & ex.Message, True)
         End Try
 
         Try
             i = Array.IndexOf(parr, "shownxversionshort")
-            ' The values are already Integers, so only the test for a value above 0 matters here.
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             
             i = Array.IndexOf(parr, "shownxversionfull")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
 
             i = Array.IndexOf(parr, "showpartshort")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showpartfull")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showpartversion")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showdate")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showtime")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showfilesize")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showfilesizekb")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showapp")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showprocid")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                valarr(i) = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                valarr(i) = varvalues(i)
             End If
             i = Array.IndexOf(parr, "showitemtitle")
-            If i > -1 AndAlso Integer.TryParse(keys(i), vall) AndAlso vall > 0 Then
-                nx1 = vall
+            If i > -1 AndAlso varvalues(i) > 0 Then
+                nx1 = varvalues(i)
                 ' showitemtitle only switches the "Label: " prefixes on through nx1; its sort
                 ' value is forced to 0 so it is never written as a field of its own.
                 valarr(i) = 0

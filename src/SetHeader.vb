@@ -980,13 +980,13 @@ Module SetHeader
         Dim defpos As Integer
 
         Dim line As String
-        Dim nx1 As Integer
+        Dim itemtitle As Integer
 
         Dim partnm As String
         Dim partvers As Single
         Dim fna As String
-        Dim defpth As String
-        Dim savpth As String
+        Dim filestamp As String
+        Dim filesize As String
 
         Dim parr() As String
         Dim valarr() As Integer
@@ -1104,9 +1104,9 @@ Module SetHeader
             End If
             i = Array.IndexOf(parr, "showitemtitle")
             If i > -1 AndAlso varvalues(i) > 0 Then
-                nx1 = varvalues(i)
-                ' showitemtitle only switches the "Label: " prefixes on through nx1; its sort
-                ' value is forced to 0 so it is never written as a field of its own.
+                itemtitle = varvalues(i)
+                ' showitemtitle only switches the "Label: " prefixes on through itemtitle; its
+                ' sort value is forced to 0 so it is never written as a field of its own.
                 valarr(i) = 0
             End If
         Catch ex As Exception
@@ -1165,7 +1165,7 @@ Module SetHeader
             If valarr(i) < 1 Then Continue For
 
             If parr(i) = "shownxversionshort" Then
-                If nx1 > 0 Then line &= "Program: "
+                If itemtitle > 0 Then line &= "Program: "
                 Try
                     ' The short version is the text before the first ".", for example "12.0.2"
                     ' becomes "12". Text without a dot is used whole.
@@ -1178,14 +1178,14 @@ Module SetHeader
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating nxversionshort." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "shownxversionfull" Then
-                If nx1 > 0 Then line &= "Version: "
+                If itemtitle > 0 Then line &= "Version: "
                 Try
                     line &= nxvers(1) & Space(defpos)
                 Catch ex As Exception
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating nxversionfull." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "showpartshort" Then
-                If nx1 > 0 Then line &= "Part: "
+                If itemtitle > 0 Then line &= "Part: "
                 partnm = prt.Leaf
                 ' In a managed session, trailing "/", "\" and "_" characters are trimmed from the
                 ' leaf name.
@@ -1197,7 +1197,7 @@ Module SetHeader
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating partshort." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "showpartfull" Then
-                If nx1 > 0 Then line &= "Path: "
+                If itemtitle > 0 Then line &= "Path: "
                 Try
 
                     line &= prt.FullPath & Space(defpos)
@@ -1215,7 +1215,7 @@ Module SetHeader
                 If partvers = -1 Then
                     line &= "Part has not been saved yet." + Space(defpos)
                 Else
-                    If nx1 > 0 Then line &= "Last saved in: "
+                    If itemtitle > 0 Then line &= "Last saved in: "
                     If partvers < 1 Then
                         Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Check Version of " + prt.FullPath, True)
                     End If
@@ -1228,44 +1228,44 @@ Module SetHeader
                     End Try
                 End If
             ElseIf parr(i) = "showdate" Then
-                If nx1 > 0 Then line &= "Date: "
+                If itemtitle > 0 Then line &= "Date: "
                 Try
                     fna = prt.FullPath
                     ' The date and time use the current culture's short formats.
-                    defpth = System.IO.File.GetLastWriteTime(fna).ToShortDateString
-                    line &= defpth & Space(defpos)
+                    filestamp = System.IO.File.GetLastWriteTime(fna).ToShortDateString
+                    line &= filestamp & Space(defpos)
                 Catch ex As Exception
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating date." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "showtime" Then
-                If nx1 > 0 Then line &= "Time: "
+                If itemtitle > 0 Then line &= "Time: "
                 Try
                     fna = prt.FullPath
-                    defpth = System.IO.File.GetLastWriteTime(fna).ToShortTimeString
-                    line &= defpth & Space(defpos)
+                    filestamp = System.IO.File.GetLastWriteTime(fna).ToShortTimeString
+                    line &= filestamp & Space(defpos)
                 Catch ex As Exception
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating time." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "showfilesize" Then
-                If nx1 > 0 Then line &= "Size: "
+                If itemtitle > 0 Then line &= "Size: "
                 Try
                     Dim fsa As New System.IO.FileInfo(prt.FullPath)
-                    savpth = FileSizeVar(fsa.Length)
-                    line &= savpth & Space(defpos)
+                    filesize = FileSizeVar(fsa.Length)
+                    line &= filesize & Space(defpos)
                 Catch ex As Exception
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating filesize." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "showfilesizekb" Then
-                If nx1 > 0 Then line &= "Size: "
+                If itemtitle > 0 Then line &= "Size: "
                 Try
                     Dim fsa As New System.IO.FileInfo(prt.FullPath)
-                    savpth = FileSizeKB(fsa.Length)
-                    line &= savpth & Space(defpos)
+                    filesize = FileSizeKB(fsa.Length)
+                    line &= filesize & Space(defpos)
                 Catch ex As Exception
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating filesizekb." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "showprocid" Then
-                If nx1 > 0 Then line &= "Process ID: "
+                If itemtitle > 0 Then line &= "Process ID: "
                 Try
                     ' If NXProc is Nothing, the exception is logged and only the label remains for
                     ' this field.
@@ -1274,7 +1274,7 @@ Module SetHeader
                     Write2SessionLog(System.Reflection.MethodBase.GetCurrentMethod.Name & vbTab & "Error when evaluating procid." & vbTab & ex.Message, True)
                 End Try
             ElseIf parr(i) = "showapp" Then
-                If nx1 > 0 Then line &= "Application: "
+                If itemtitle > 0 Then line &= "Application: "
                 Try
                     Dim appna As String
                     Dim woid As Integer

@@ -181,10 +181,6 @@ Module SetHeader
 
         ' Determine if Session is CAM or CAE managed
         '-------------------------------------------------------
-        Dim camses As NXOpen.CAM.CAMSession
-        Dim caeses As NXOpen.CAE.CaeSession
-        camses = sess.CAMSession
-        caeses = sess.CaeSession
         IsCAMSession = Not (sess.CAMSession Is Nothing)
         IsCAESession = Not (sess.CaeSession Is Nothing)
 
@@ -772,12 +768,10 @@ Module SetHeader
         ' Can catch events when UtilityFunctions are closed, when
         ' other Applications are started and when an assembly is closed
         '-----------------------------------------------------------
-        Dim partnm As String
 
 
         ' Only the "became visible" notification with a work part present triggers an update.
         If vis = False Then Exit Sub
-        partnm = ""
 
         If sess.Parts.Work Is Nothing = False Then
             Dim checkagain As Boolean = CheckConfig()

@@ -218,21 +218,21 @@ Public Class frm_debug
     ''' The list is rebuilt on every click. Blank titles and "Work in Progress" windows are skipped,
     ''' and only the first process for each title is kept.
     ''' </summary>
-    Private Sub cmb_proc_MouseClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmb_proc.Click
-        Dim pssrr As Process() = Process.GetProcessesByName("ugraf")
+    Private Sub cmb_proc_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmb_proc.Click
+        Dim nxprocs As Process() = Process.GetProcessesByName("ugraf")
         Dim listitems As New List(Of String)
         Dim allproc As New List(Of NamedProcess)
-        For Each pro In pssrr
-            Dim e1 As New NamedProcess(pro)
-            If e1.Title = "Work in Progress" Then
+        For Each pro In nxprocs
+            Dim nproc As New NamedProcess(pro)
+            If nproc.Title = "Work in Progress" Then
                 Continue For
             End If
-            If e1.Title = "" Then
+            If nproc.Title = "" Then
                 Continue For
             End If
-            If Not listitems.Contains(e1.Title) Then
-                listitems.Add(e1.Title)
-                allproc.Add(e1)
+            If Not listitems.Contains(nproc.Title) Then
+                listitems.Add(nproc.Title)
+                allproc.Add(nproc)
             End If
         Next
         ' The NONE entry is sorted by title along with the processes, so it is not always first.
@@ -244,8 +244,8 @@ Public Class frm_debug
 
         For i As Integer = 0 To allproc.Count - 1
             Me.cmb_proc.Items.Add(allproc(i))
-            Me.log(("Process " & allproc(i).Name).ToString.PadRight(24) & _
-                   ("Id: " & allproc(i).Id).ToString.PadRight(16) & _
+            Me.log(("Process " & allproc(i).Name).PadRight(24) & _
+                   ("Id: " & allproc(i).Id).PadRight(16) & _
                    "Title: " & allproc(i).Title & _
                    vbTab & "MainWindowHandle " & allproc(i).Handle)
         Next
@@ -311,7 +311,7 @@ Public Class frm_debug
 
     Private Sub connect(ByRef procobj As NamedProcess)
         procobj.Port = procobj.Proc.Id
-        Dim l As IPEndPoint = GetListener(CInt(procobj.Port))
+        Dim l As IPEndPoint = GetListener(procobj.Port)
         If l Is Nothing Then
             log(procobj.ToString & " not listening on Port " & procobj.Port)
 
@@ -320,7 +320,7 @@ Public Class frm_debug
             For i As Integer = 0 To 9
                 procobj.Port += 1
                 log("Trying Port " & procobj.Port & " ...")
-                l = GetListener(CInt(procobj.Port))
+                l = GetListener(procobj.Port)
                 If Not (l Is Nothing) Then
                     Exit For
                 End If
@@ -342,7 +342,7 @@ Public Class frm_debug
 
         Dim c As TcpConnectionInformation = Nothing
         Try
-            cx.Connect(System.Net.Dns.GetHostName(), CInt(procobj.Port))
+            cx.Connect(System.Net.Dns.GetHostName(), procobj.Port)
             c = GetConnection(procobj.Port)
         Catch ex As SocketException
             ' A refused connection leaves c Nothing, and is logged as failed below.
@@ -358,7 +358,7 @@ Public Class frm_debug
         ' the connection below be Established.
         ufs.UF.AskSyslogFilename(errname)
 
-        c = GetConnection(CInt(procobj.Port))
+        c = GetConnection(procobj.Port)
         If c Is Nothing OrElse c.State <> TcpState.Established Then
             log("Connection to " & System.Runtime.Remoting.RemotingServices.GetRealProxy(ufs).GetProxiedType.Name & " failed")
             procobj.Port = -1

@@ -905,7 +905,7 @@ Module SetHeader
         cblth = GetWindowThreadProcessId(nxwinhndl, lpdwp)
 
         Dim title As String
-        Dim titl As Long
+        Dim textlen As Long
 
         cbsub = New EnumWindowsCallback(AddressOf GetWindowHandle)
         Do
@@ -916,12 +916,12 @@ Module SetHeader
                 hndl = allhandles(whm)
 
                 title = Space(StringBufferLength)
-                titl = GetWindowText(hndl, title, StringBufferLength)
+                textlen = GetWindowText(hndl, title, StringBufferLength)
                 If title.Length > 0 Then
                     classname = Space(StringBufferLength)
-                    titl = GetClassName(hndl, classname, StringBufferLength)
+                    textlen = GetClassName(hndl, classname, StringBufferLength)
                     ' The class name is cut to the length the call returned.
-                    classname = classname.Substring(0, CInt(titl))
+                    classname = classname.Substring(0, CInt(textlen))
                     If classname.StartsWith("Afx:") Then
                         iswin = IsWindowVisible(hndl)
                         If iswin Then
@@ -1271,10 +1271,10 @@ Module SetHeader
                 If itemtitle > 0 Then line &= "Application: "
                 Try
                     Dim appna As String
-                    Dim woid As Integer
+                    Dim curid As Integer
                     ' Get the current application
-                    ufs.UF.AskApplicationModule(woid)
-                    appna = GetApplicationName(woid)
+                    ufs.UF.AskApplicationModule(curid)
+                    appna = GetApplicationName(curid)
 
                     line &= appna & Space(defpos)
                 Catch ex As Exception

@@ -1,4 +1,4 @@
-''' <summary>The plug-in's jobs, run in the stand-in NX host as NX runs them.</summary>
+''' <summary>What the plug-in does, run in the stand-in NX host as NX runs it.</summary>
 Public Class PluginTests
 
     Private Const Footer As String = "Header by CAD/CAM Anwendungstechnik"

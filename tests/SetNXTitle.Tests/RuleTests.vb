@@ -3,7 +3,7 @@ Imports NXOpen
 Imports NXOpen.UF
 Imports SetNXTitle
 
-''' <summary>The rules that the plug-in's jobs rest on, in the plug-in's own private members.</summary>
+''' <summary>The rules that the plug-in's titles rest on, in the plug-in's own private members.</summary>
 Public Class RuleTests
 
     Private Const Footer As String = "Header by CAD/CAM Anwendungstechnik"
